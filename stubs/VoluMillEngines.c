@@ -42,11 +42,6 @@ static FILE *openPath(const char *path, const char *mode) {
   return file;
 }
 
-static void trimEnd(char *line) {
-  size_t n = strlen(line);
-  while (n && (line[n - 1] == '\n' || line[n - 1] == '\r' || line[n - 1] == ' ')) line[--n] = 0;
-}
-
 /* A DXF is group-code/value line pairs: code 10 gives a vertex's X, the code 20 after it its Y. */
 static int readVertices(const char *dxfPath, Points *vertices) {
   char code[256], value[256];
@@ -56,7 +51,6 @@ static int readVertices(const char *dxfPath, Points *vertices) {
   if (!file) return 0;
   while (fgets(code, sizeof code, file) && fgets(value, sizeof value, file)) {
     int group = atoi(code);
-    trimEnd(value);
     if (group == 10) {
       x = atof(value);
       haveX = 1;
@@ -100,6 +94,11 @@ static int readHoles(const char *xmlPath, Points *holes) {
   return holes->count;
 }
 
+/* The job with this id, or NULL for an unknown id. */
+static Job *findJob(int jobId) {
+  return jobId >= 0 && jobId < jobCount ? &jobs[jobId] : NULL;
+}
+
 static int newJob(const char *dxfPath, const char *preDrillPath) {
   Job job = {0};
   if (!readVertices(dxfPath, &job.vertices)) return NO_PART;
@@ -120,19 +119,21 @@ int submitVoluMill2dJobXMLDXFPreDrill(const char *xmlPath, const char *dxfPath,
 
 /* The progress dialog's stand-in: one line with the job and its number of toolpath records. */
 int displayProgressDialogForJobId(int jobId) {
-  if (jobId < 0 || jobId >= jobCount) return JOB_NOT_FOUND;
-  printf("Job %d: %d toolpath records\n", jobId, jobs[jobId].vertices.count);
+  Job *job = findJob(jobId);
+  if (!job) return JOB_NOT_FOUND;
+  printf("Job %d: %d toolpath records\n", jobId, job->vertices.count);
   fflush(stdout);
   return 0;
 }
 
 /* One record per vertex: two doubles, x then y, in machine byte order. */
 int getToolpathRecordsBinaryFile(int jobId, const char *outputFile) {
+  Job *job = findJob(jobId);
   FILE *file;
-  if (jobId < 0 || jobId >= jobCount) return JOB_NOT_FOUND;
+  if (!job) return JOB_NOT_FOUND;
   file = openPath(outputFile, "wb");
   if (!file) return INTERNAL_ERROR;
-  fwrite(jobs[jobId].vertices.points, sizeof(Point), jobs[jobId].vertices.count, file);
+  fwrite(job->vertices.points, sizeof(Point), job->vertices.count, file);
   fclose(file);
   return 0;
 }
@@ -150,7 +151,8 @@ static int writeHoles(const char *path, const char *list, const char *element, c
 }
 
 int getPreDrilledHolesFiles(int jobId, const char *holesPath, const char *helixesPath) {
-  if (jobId < 0 || jobId >= jobCount) return JOB_NOT_FOUND;
-  if (writeHoles(holesPath, "Holes", "Hole", &jobs[jobId].holes) < 0) return INTERNAL_ERROR;
-  return writeHoles(helixesPath, "Helixes", "Helix", &jobs[jobId].holes);
+  Job *job = findJob(jobId);
+  if (!job) return JOB_NOT_FOUND;
+  if (writeHoles(holesPath, "Holes", "Hole", &job->holes) < 0) return INTERNAL_ERROR;
+  return writeHoles(helixesPath, "Helixes", "Helix", &job->holes);
 }
