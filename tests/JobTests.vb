@@ -10,7 +10,8 @@ Public Class JobTests
   Private Shared ReadOnly AppFolder As String =
     Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "app"))
 
-  ' Three vertices: (0, 0), (50, 0), (50, 30).
+  ' Three vertices: (0, 0), (50, 0), (50, 30), and the toolpath the stand-in makes of them.
+  Private Shared ReadOnly PartToolpath As Double() = {0.0, 0.0, 50.0, 0.0, 50.0, 30.0}
   Private Shared ReadOnly Part As String = String.Join(vbLf,
     "0", "SECTION", "2", "ENTITIES", "0", "LWPOLYLINE",
     "10", "0", "20", "0", "10", "50", "20", "0", "10", "50", "20", "30",
@@ -32,16 +33,20 @@ Public Class JobTests
   End Sub
 
   Private Sub Run(Optional withEngine As Boolean = True)
-    Dim app = Directory.CreateDirectory(Path.Combine(root, "app")).FullName
-    For Each entry In New DirectoryInfo(AppFolder).GetFiles()
-      Dim target = Path.Combine(app, entry.Name)
-      If File.Exists(target) OrElse (Not withEngine AndAlso entry.Name.EndsWith(".dll")) Then Continue For
-      If entry.LinkTarget IsNot Nothing Then
-        File.CreateSymbolicLink(target, entry.LinkTarget)
-      Else
-        entry.CopyTo(target)
-      End If
-    Next
+    Dim app = Path.Combine(root, "app")
+    ' The copy of app/ is made by the first run; a second run starts the same copy again.
+    If Not Directory.Exists(app) Then
+      Directory.CreateDirectory(app)
+      For Each entry In New DirectoryInfo(AppFolder).GetFiles()
+        Dim target = Path.Combine(app, entry.Name)
+        If Not withEngine AndAlso entry.Name.EndsWith(".dll") Then Continue For
+        If entry.LinkTarget IsNot Nothing Then
+          File.CreateSymbolicLink(target, entry.LinkTarget)
+        Else
+          entry.CopyTo(target)
+        End If
+      Next
+    End If
     Dim start As New ProcessStartInfo("mono", Path.Combine(app, "ExecuteVoluMill.exe")) With {
       .UseShellExecute = False, .RedirectStandardOutput = True}
     start.Environment("MONO_IOMAP") = "all"
@@ -75,7 +80,7 @@ Public Class JobTests
   Public Sub NormalJobWritesTheToolpathOnly()
     WriteJob(Part)
     Run()
-    Assert.Equal({0.0, 0.0, 50.0, 0.0, 50.0, 30.0}, Toolpath())
+    Assert.Equal(PartToolpath, Toolpath())
     Assert.Equal({"ToVoluMill.dxf", "ToVoluMill.xml", "ToXCAP.dat"}, TempFiles())
   End Sub
 
@@ -83,7 +88,7 @@ Public Class JobTests
   Public Sub PreDrillJobWritesTheToolpathHolesAndHelixes()
     WriteJob(Part, Holes)
     Run()
-    Assert.Equal({0.0, 0.0, 50.0, 0.0, 50.0, 30.0}, Toolpath())
+    Assert.Equal(PartToolpath, Toolpath())
     Assert.Equal({"10,5", "40.5,25"}, Points("ToXcapPreDrill.xml"))
     Assert.Equal({"10,5", "40.5,25"}, Points("OutHelixesPath.xml"))
   End Sub
@@ -93,8 +98,9 @@ Public Class JobTests
     WriteJob(NoPart)
     Run()
     Run()
-    Assert.Equal(2, Log().Length)
-    Assert.All(Log(), Sub(line) Assert.Matches("^\S.*\d: -1023 : Aucune pièce définie\s*$", line))
+    Dim lines = Log()
+    Assert.Equal(2, lines.Length)
+    Assert.All(lines, Sub(line) Assert.Matches("^\S.*\d: -1023 : Aucune pièce définie\s*$", line))
     Assert.False(File.Exists(TempFile("ToXCAP.dat")))
   End Sub
 
