@@ -219,8 +219,8 @@ Module Program
   ''' </summary>
   Private Sub ErrorFromVolumill(err As String)
     Try
-      Dim volumillExePath = Path.Combine(appPath, "..\Temp\ErrorFromVolumill.txt")
-      Using writer As New StreamWriter(volumillExePath, True)
+      Dim errorLogPath = Path.Combine(appPath, "..\Temp\ErrorFromVolumill.txt")
+      Using writer As New StreamWriter(errorLogPath, True)
         writer.WriteLine(err)
       End Using
     Catch ex As Exception
