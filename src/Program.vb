@@ -7,7 +7,7 @@ Module Program
   Private Declare Ansi Function submitVoluMill2dJobXMLDXF Lib ".\VoluMillEngines.dll" Alias "submitVoluMill2dJobXMLDXF" (xmlPath As String, dxfPath As String, dummy As Integer) As Integer
   Private Declare Ansi Function submitVoluMill2dJobXMLDXFPreDrill Lib ".\VoluMillEngines.dll" Alias "submitVoluMill2dJobXMLDXFPreDrill" (xmlPath As String, dxfPath As String, xmlpreDrillPath As String, dummy As Integer) As Integer
   Private Declare Ansi Function getToolpathRecordsBinaryFile Lib ".\VoluMillEngines.dll" Alias "getToolpathRecordsBinaryFile" (JobID As Integer, OutputFile As String) As Integer
-  Private Declare Ansi Function getPreDrilledHolesFiles Lib ".\VoluMillEngines.dll" Alias "getPreDrilledHolesFiles" (JobID As Integer, xmlpreDrillPath As String, OutputFile As String) As Integer
+  Private Declare Ansi Function getPreDrilledHolesFiles Lib ".\VoluMillEngines.dll" Alias "getPreDrilledHolesFiles" (JobID As Integer, holesOutputFile As String, helixesOutputFile As String) As Integer
   Private Declare Ansi Function getProgress Lib ".\VoluMillEngines.dll" Alias "getProgress" (JobID As Integer) As Double
   Private Declare Ansi Function displayProgressDialogForJobId Lib ".\VoluMillResources.dll" Alias "displayProgressDialogForJobId" (JobID As Integer) As Integer
   Private appPath As String
