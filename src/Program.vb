@@ -66,8 +66,8 @@ Module Program
     DisplayAndProcessJob(id, outputPath, "", "")
   End Sub
 
-  Private Sub HandleJobError(jobId As Integer)
-    Dim errorMessage = GetErrorMessage(jobId)
+  Private Sub HandleJobError(errorId As Integer)
+    Dim errorMessage = GetErrorMessage(errorId)
     ErrorFromVolumill(Now & ": " & errorMessage)
   End Sub
 
