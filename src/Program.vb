@@ -67,8 +67,7 @@ Module Program
   End Sub
 
   Private Sub HandleJobError(errorId As Integer)
-    Dim errorMessage = GetErrorMessage(errorId)
-    ErrorFromVolumill(Now & ": " & errorMessage)
+    ErrorFromVolumill(Now & ": " & GetErrorMessage(errorId))
   End Sub
 
   Private Sub DisplayAndProcessJob(jobId As Integer, outputPath As String, outHelixesPath As String, outHolesPath As String)
@@ -81,8 +80,7 @@ Module Program
     ' through GetErrorMessage, and it stops the pre-drill file fetch.
     Dim returnValue = getToolpathRecordsBinaryFile(jobId, outputPath)
     If returnValue < 0 Then
-      Dim errorMessage = GetErrorMessage(returnValue)
-      ErrorFromVolumill(Now & ": " & errorMessage)
+      ErrorFromVolumill(Now & ": " & GetErrorMessage(returnValue))
       Return
     End If
     ' Empty strings mark a normal job. The hole and helix files are fetched only when both paths
